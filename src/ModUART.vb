@@ -6,6 +6,8 @@ Public Enum DriverBaudrates
     Baud1200 = 1
     Baud9600 = 2
     Baud19200 = 3
+    Baud38400 = 4
+    Baud115200 = 5
 End Enum
 Public Enum DriverModes
     Unknown

@@ -296,9 +296,14 @@ Public Class frmEditValues
                         _EditVals(e.RowIndex + 1) = iHigh
                     End If
             End Select
-            ' Rebuilds every row so the other formats of the changed words show the new value.
+            ' Rebuilds every row so the other formats of the changed words show the new value, once
+            ' the grid has ended the edit, and as while loading, so the refill is no user edit.
             ' Ignored edits are redrawn from _EditVals.
-            LoadValues()        ' update whole table with new values
+            Me.BeginInvoke(New MethodInvoker(Sub()
+                                                 _formLoading = True
+                                                 LoadValues()        ' update whole table with new values
+                                                 _formLoading = False
+                                             End Sub))
         Catch ex As Exception
             newLogEvent(LogTypes.EROR, "EditValues.dgvEditValues_CellValueChanged error: " & ex.Message, "")
         End Try

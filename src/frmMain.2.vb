@@ -6,8 +6,6 @@ Imports Microsoft.VisualBasic.FileIO
 Partial Public Class frmMain
     Inherits Form
 
-    Private Property blValues As BindingList(Of ModbusValue)
-
 #Region " GUI initializers "
     Private Sub initStatusTexts(ByVal sStatus As String)
         'Initialise all status texts to 'waiting'
@@ -465,18 +463,17 @@ Partial Public Class frmMain
         'Checks the request configuration for IP-addresses
         Try
 
-            ' For direct connections the gateway channel type decides. Otherwise only TCP and UDP
-            ' need an IP address.
-            If Settings.Connection.Type = ClassCON.enumConnectionType.Direct Then
-                If Gateway.Connector.ChannelType = ModLink_ChannelTypes.IP Then
-                    Return True
-                End If
-
-            Else
+            ' For direct connections only TCP and UDP need an IP address. Otherwise the gateway
+            ' channel type decides.
+            If Settings.Connection.Type = ConnTypes.DirectModbus Then
                 If Settings.Connection.Protocol = ModProtocol.TCP Or
                    Settings.Connection.Protocol = ModProtocol.UDP Then
                     Return True
 
+                End If
+            Else
+                If Gateway.Connector.ChannelType = ModLink_ChannelTypes.IP Then
+                    Return True
                 End If
             End If
 

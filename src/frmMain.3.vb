@@ -63,7 +63,7 @@ Partial Public Class frmMain
     Private Sub btnConnect_Click(sender As Object, e As EventArgs) Handles btnConnect.Click
         Try
             ' Every setting other than ModLink takes the direct Modbus path.
-            If Settings.Connection.Type = ComType.ModLink Then
+            If Settings.Connection.Type = ConnTypes.PCDGateway Then
                 ConnectModLink()
             Else
                 ConnectDirect()

@@ -1,19 +1,10 @@
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    'DELEGATES
-    Delegate Sub _NewDirectValues(req As ClassModbusRequest)
-    Delegate Sub _NewDirectCommEvent(commType As CommTypes, sMessage As String, iProg As Integer)
-
     '--- CLASS-VALUES
-    Private Enum AppMessageType
-        Info
-        Warning
-        Errormsg
-    End Enum
     Private _msg As String = String.Empty
     ''' <summary>
-    ''' Indexed by AppMessageType: Info is 0 (blue), Warning is 1 (orange) and Errormsg is 2 (red).
+    ''' Indexed by AppMessageType: Normal is 0 (blue), Warning is 1 (orange) and Error is 2 (red).
     ''' The order must follow the enum.
     ''' </summary>
     Private MessageColor() As Color = New Color() {Color.Blue, Color.Orange, Color.Red}
@@ -137,7 +128,7 @@ Partial Public Class frmMain
                     ' serial channels and when disconnected.
                     btnChangeModLinkParameters.Visible = False
                 Else
-                    If (Gateway.Driver.Settings.Mode = DriverModes.SIOUndef) Then
+                    If (Gateway.Driver.Settings.Mode = DriverModes.Unknown) Then
                         txbLinkMode.Text = Gateway.Driver.Settings.Type.ToString
                     Else
                         txbLinkMode.Text = Gateway.Driver.Settings.Mode.ToString & " (" & Gateway.Driver.Settings.Type.ToString & ")"
@@ -203,7 +194,7 @@ Partial Public Class frmMain
     ''' </summary>
     Private Sub UpdateConnectInfo()
         Try
-            If (Settings.Connection.Type = ConnTypes.ModLink) Then
+            If (Settings.Connection.Type = ConnTypes.PCDGateway) Then
                 If (PCD.Connected) Then
                     btnConnect.Image = ImgLstConnect.Images(1)
                     btnConnect.ToolTipText = "Disconnect"
@@ -231,7 +222,7 @@ Partial Public Class frmMain
     ''' </summary>
     Private Function ConnectionActive() As Boolean
         Try
-            If (Settings.Connection.Type = ConnTypes.ModLink) Then
+            If (Settings.Connection.Type = ConnTypes.PCDGateway) Then
                 Return PCD.Connected
             ElseIf (Settings.Connection.AllowDirect) Then
                 Return DirectComm.Connected
@@ -317,7 +308,7 @@ Partial Public Class frmMain
     Private Sub RemoveToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles RemoveToolStripMenuItem.Click
         Try
             If (dgvRequests.SelectedRows.Count > 0) Then
-                dgvRequests.Rows.Remove(dgvRequests.SelectedRows(0))
+                bsRequests.Remove(dgvRequests.SelectedRows(0).DataBoundItem)
             End If
             UpdatedgvValues()
         Catch ex As Exception
@@ -365,7 +356,7 @@ Partial Public Class frmMain
     Private Sub removeRequest()
         Try
             If (dgvRequests.SelectedRows.Count > 0) Then
-                dgvRequests.Rows.Remove(dgvRequests.SelectedRows(0))
+                bsRequests.Remove(dgvRequests.SelectedRows(0).DataBoundItem)
             Else
                 MessageBox.Show("Please select a request to remove.", DisplayName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
@@ -487,7 +478,7 @@ Partial Public Class frmMain
         If (Not _CommTimerBusy) Then
             Try
                 _CommTimerBusy = True
-                If (Settings.Connection.Type = ConnTypes.ModLink) Then
+                If (Settings.Connection.Type = ConnTypes.PCDGateway) Then
                     If (Gateway.ChannelReady) Then
                         pcdState = CType(pg5Gate.ReadPCDStatus(statusFlag), PCD_Status)
                         ' Only RUN and CRUN let polling continue. Any other controller state calls

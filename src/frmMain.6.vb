@@ -129,15 +129,15 @@ Partial Public Class frmMain
         End Try
     End Sub
 
-    Private Sub OnNewGatewayCommEvent(logType As LogTypes, sMsg As String, bShowStatus As Boolean) _
+    Private Sub OnNewGatewayCommEvent(commType As CommTypes, sMessage As String, iProg As Integer) _
        Handles pg5Gate.NewCommEvent
         Try
             ' Change to this thread, if from other thread
             If Me.InvokeRequired Then
                 Dim d As New _NewGatewayCommEvent(AddressOf NewGatewayCommEvent)
-                Me.Invoke(d, New Object() {logType, sMsg, bShowStatus})
+                Me.Invoke(d, New Object() {commType, sMessage, iProg})
             Else
-                NewGatewayCommEvent(logType, sMsg, bShowStatus)
+                NewGatewayCommEvent(commType, sMessage, iProg)
             End If
         Catch ex As Exception
             newLogEvent(LogTypes.EROR, "OnNewGatewayLogMessage error: " & ex.Message, "")
@@ -322,7 +322,7 @@ Partial Public Class frmMain
     Private Sub frmMain_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         Try
             ' Make sure Gate is closed, not active
-            If Settings.Connection.Type = ConnectionTypes.Gateway Then
+            If Settings.Connection.Type = ConnTypes.PCDGateway Then
                 If PCD.Connected Then
                     newLogEvent(LogTypes.WARN, "Application is closing while Gateway is active; Call ClosePG5", "")
                     ' The timer is stopped before ClosePG5 so its ticks do not reach the gateway
@@ -409,10 +409,10 @@ Partial Public Class frmMain
                 iDeviceID = Val(dgvRequests.Rows(e.RowIndex).Cells("DeviceID").EditedFormattedValue.ToString)
                 If iDeviceID < 0 Then
                     MessageBox.Show("Minimum Device ID is 0!", DisplayName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                    dgvRequests.Rows(e.RowIndex).Cells("DeviceID").Value = 0
+                    setClampedCellValue(e.RowIndex, "DeviceID", 0)
                 ElseIf iDeviceID > 255 Then
                     MessageBox.Show("Maximum Device ID is 255!", DisplayName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                    dgvRequests.Rows(e.RowIndex).Cells("DeviceID").Value = 255
+                    setClampedCellValue(e.RowIndex, "DeviceID", 255)
                 End If
 
             ElseIf String.Compare(dgvRequests.Columns(e.ColumnIndex).Name, "MediaCount") = 0 _
@@ -438,10 +438,10 @@ Partial Public Class frmMain
                 ' A count of 0 or less, including non-numeric text, is reset to 1.
                 If iMediaCount <= 0 Then
                     MessageBox.Show("Minimum count is 1!", DisplayName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                    dgvRequests.Rows(e.RowIndex).Cells("MediaCount").Value = 1
+                    setClampedCellValue(e.RowIndex, "MediaCount", 1)
                 ElseIf iMediaCount > iMaxCount Then
                     MessageBox.Show("Maximum count is " & iMaxCount & "!", DisplayName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                    dgvRequests.Rows(e.RowIndex).Cells("MediaCount").Value = iMaxCount
+                    setClampedCellValue(e.RowIndex, "MediaCount", iMaxCount)
                 End If
                 ' Also update Requests, check for Val(ModifiedCellValue)
                 For Each req As ClassModbusRequest In Requests
@@ -454,6 +454,15 @@ Partial Public Class frmMain
         Catch ex As Exception
             newLogEvent(LogTypes.SYST, "dgvRequests_CellValidating error: " & ex.Message, "")
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Sets a request cell to its clamped value, now and again once the grid has committed the
+    ''' edited text, which would otherwise replace it after the validation.
+    ''' </summary>
+    Private Sub setClampedCellValue(iRow As Integer, sColumn As String, iValue As Integer)
+        dgvRequests.Rows(iRow).Cells(sColumn).Value = iValue
+        Me.BeginInvoke(New MethodInvoker(Sub() dgvRequests.Rows(iRow).Cells(sColumn).Value = iValue))
     End Sub
 
 #End Region

@@ -1,6 +1,5 @@
 Imports System.Runtime.InteropServices
 Imports FieldTalk.Modbus
-Imports System.Threading
 Imports System.ComponentModel
 
 Partial Public Class frmMain

@@ -29,15 +29,15 @@ Public Class frmModLinkSettings
             ' Indexes follow the Items order set in the designer. Any unlisted speed shows as 9600
             ' bps (index 1).
             Select Case _modif.Baud
-                Case DriverBaudrates.speed1200bps
+                Case DriverBaudrates.Baud1200
                     cmbOverrideBaud.SelectedIndex = 0
-                Case DriverBaudrates.speed9600bps
+                Case DriverBaudrates.Baud9600
                     cmbOverrideBaud.SelectedIndex = 1
-                Case DriverBaudrates.speed19200bps
+                Case DriverBaudrates.Baud19200
                     cmbOverrideBaud.SelectedIndex = 2
-                Case DriverBaudrates.speed38400bps
+                Case DriverBaudrates.Baud38400
                     cmbOverrideBaud.SelectedIndex = 3
-                Case DriverBaudrates.speed115200bps
+                Case DriverBaudrates.Baud115200
                     cmbOverrideBaud.SelectedIndex = 4
                 Case Else
                     cmbOverrideBaud.SelectedIndex = 1
@@ -112,17 +112,17 @@ Public Class frmModLinkSettings
 
                 Select Case cmbOverrideBaud.SelectedIndex
                     Case 0
-                        .Baud = DriverBaudrates.speed1200bps
+                        .Baud = DriverBaudrates.Baud1200
                     Case 1
-                        .Baud = DriverBaudrates.speed9600bps
+                        .Baud = DriverBaudrates.Baud9600
                     Case 2
-                        .Baud = DriverBaudrates.speed19200bps
+                        .Baud = DriverBaudrates.Baud19200
                     Case 3
-                        .Baud = DriverBaudrates.speed38400bps
+                        .Baud = DriverBaudrates.Baud38400
                     Case 4
-                        .Baud = DriverBaudrates.speed115200bps
+                        .Baud = DriverBaudrates.Baud115200
                     Case Else
-                        .Baud = DriverBaudrates.speed9600bps
+                        .Baud = DriverBaudrates.Baud9600
                 End Select
 
                 ' Text typed into the combo that matches no item leaves SelectedItem as Nothing,
@@ -163,15 +163,15 @@ Public Class frmModLinkSettings
 
                 .Baud = _orig.Baud
                 Select Case .Baud
-                    Case DriverBaudrates.speed1200bps
+                    Case DriverBaudrates.Baud1200
                         cmbOverrideBaud.SelectedIndex = 0
-                    Case DriverBaudrates.speed9600bps
+                    Case DriverBaudrates.Baud9600
                         cmbOverrideBaud.SelectedIndex = 1
-                    Case DriverBaudrates.speed19200bps
+                    Case DriverBaudrates.Baud19200
                         cmbOverrideBaud.SelectedIndex = 2
-                    Case DriverBaudrates.speed38400bps
+                    Case DriverBaudrates.Baud38400
                         cmbOverrideBaud.SelectedIndex = 3
-                    Case DriverBaudrates.speed115200bps
+                    Case DriverBaudrates.Baud115200
                         cmbOverrideBaud.SelectedIndex = 4
                     Case Else
                         cmbOverrideBaud.SelectedIndex = 1
