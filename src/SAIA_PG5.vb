@@ -450,7 +450,7 @@ Public Class SAIA_PG5
                 Dim sAppDir As String = IO.Path.GetDirectoryName(sIniFile)
                 ' The settings file is named after the last folder: "C:\Proj\Plant\x.ngls" gives
                 ' "C:\Proj\Plant\Plant.5hw".
-                Dim directories() As String = sAppDir.Split("\")
+                Dim directories() As String = sAppDir.Split("\"c, "/"c)
                 Dim sDirName As String = directories(directories.Length - 1)
                 sSettingsFile = sAppDir & "\" & sDirName & ".5hw"
 

@@ -25,31 +25,43 @@ Public Module Ui
 
     ''' <summary>
     ''' Does action, which opens a modal dialog, and hands that dialog to answer once it shows.
-    ''' Returns the text of the dialog and of its labels.
+    ''' Returns the text of the dialog, its message and its controls.
     ''' </summary>
     Public Function WithDialog(action As Action, answer As Action(Of Form)) As String
-        Dim before As List(Of Form) = Application.OpenForms.Cast(Of Form)().ToList()
-        Dim sSeen As String = Nothing
+        Return WithDialogs(action, answer)(0)
+    End Function
+
+    ''' <summary>
+    ''' Does action, during which modal dialogs open one after the other, and hands each to the
+    ''' next answer. Returns the text of each dialog, its message and its controls.
+    ''' </summary>
+    Public Function WithDialogs(action As Action, ParamArray answers() As Action(Of Form)) As List(Of String)
+        Dim handled As List(Of Form) = Application.OpenForms.Cast(Of Form)().ToList()
+        Dim seen As New List(Of String)
         Dim failure As Exception = Nothing
         Dim poll As New System.Windows.Forms.Timer With {.Interval = 50}
         AddHandler poll.Tick, Sub()
-                                  Dim dlg As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible AndAlso Not before.Contains(f))
+                                  Dim dlg As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible AndAlso Not handled.Contains(f))
                                   If dlg Is Nothing Then Exit Sub
-                                  poll.Stop()
+                                  handled.Add(dlg)
                                   Dim message As FieldInfo = dlg.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
-                                  sSeen = dlg.Text & vbLf & If(message Is Nothing, "", message.GetValue(dlg) & vbLf) & String.Join(vbLf, AllControls(dlg).Select(Function(c) c.Text))
+                                  seen.Add(dlg.Text & vbLf & If(message Is Nothing, "", message.GetValue(dlg) & vbLf) & String.Join(vbLf, AllControls(dlg).Select(Function(c) c.Text)))
+                                  poll.Stop()
                                   Try
-                                      answer(dlg)
+                                      If seen.Count > answers.Length Then Throw New Exception("Unexpected dialog: " & seen.Last())
+                                      answers(seen.Count - 1)(dlg)
                                   Catch ex As Exception
-                                      failure = ex
+                                      failure = If(failure, ex)
                                       dlg.Close()
                                   End Try
+                                  poll.Start()
                               End Sub
         poll.Start()
         action()
         poll.Stop()
-        If failure IsNot Nothing Then Throw New Exception("In the dialog: " & failure.Message, failure)
-        Return sSeen
+        If failure IsNot Nothing Then Throw New Exception("In a dialog: " & failure.Message, failure)
+        Assert.Equal(answers.Length, seen.Count)
+        Return seen
     End Function
 
     ''' <summary>
