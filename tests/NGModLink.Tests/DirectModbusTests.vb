@@ -23,14 +23,6 @@ Public Class DirectModbusTests
         Return Req(iIndex, "Active=" & If(bActive, 1, 0), "IPAddress=127.0.0.1", "DeviceAddress=1", "Function=3", "MediaAddress=" & iAddress, "MediaOffset=0", "MediaCount=4")
     End Function
 
-    Private Shared Function Status(f As frmMain, iRow As Integer) As String
-        Return CStr(f.dgvRequests.Rows(iRow).Cells("Status").Value)
-    End Function
-
-    Private Shared Function Shown(f As frmMain, iRequest As Integer, Optional sColumn As String = "Val_Int16_US") As String()
-        Return f.dgvValues.Rows.Cast(Of DataGridViewRow)().Where(Function(r) CInt(r.Cells("RequestID").Value) = iRequest).Select(Function(r) CStr(r.Cells(sColumn).Value)).ToArray()
-    End Function
-
     Private Shared Sub Connect(f As frmMain)
         f.btnConnect.PerformClick()
         Assert.True(WaitFor(Function() Status(f, 0) = "OK"), "first read: " & Status(f, 0))
@@ -59,15 +51,7 @@ Public Class DirectModbusTests
 
         For Each w In {New With {.Row = 2, .Values = {"7"}}, New With {.Row = 3, .Values = {"8", "9"}}, New With {.Row = 4, .Values = {"1"}}, New With {.Row = 5, .Values = {"0", "1"}}}
             Dim iRow As Integer = w.Row
-            WithDialog(Sub() ClickCell(f.dgvRequests, iRow, "Edit"),
-                       Sub(dlg)
-                           Dim grid As DataGridView = AllControls(dlg).OfType(Of DataGridView)().First()
-                           For i As Integer = 0 To w.Values.Length - 1
-                               TypeIntoCell(grid, i, "edit_Int16", w.Values(i))
-                           Next
-                           Press(dlg, "Send")
-                           Press(dlg, "Close")
-                       End Sub)
+            SendEditedValues(f, iRow, w.Values)
             Assert.True(WaitFor(Function() Status(f, iRow) = "OK"), "write " & iRow & ": " & Status(f, iRow))
         Next
         Assert.True(WaitFor(Function() Shown(f, 0).SequenceEqual({"7", "1011", "8", "9"}) And Shown(f, 1, "Val_Bin").SequenceEqual({"1", "1", "0", "1"})),

@@ -36,18 +36,17 @@ Public Class GatewayTests
         RunProgram(body, "PG5=21266", SettingsPath.Replace("/", "\"))
     End Sub
 
+    ''' <summary>
+    ''' The channel a former connect saved in the settings file.
+    ''' </summary>
+    Private Shared Sub SaveConnector(sType As String, iNumber As Integer, iDB As Integer)
+        File.AppendAllText(SettingsPath, vbLf & "[Connector]" & vbLf & "Type=" & sType & vbLf & "ChannelNum=" & iNumber & vbLf & "DB=" & iDB & vbLf)
+    End Sub
+
     Private Shared Sub AddRequest(ParamArray sKeys() As String)
         Dim sText As String = File.ReadAllText(SettingsPath).Replace("RequestCount=3", "RequestCount=4")
         File.WriteAllText(SettingsPath, sText & vbLf & Req(3, sKeys) & vbLf)
     End Sub
-
-    Private Shared Function Status(f As frmMain, iRow As Integer) As String
-        Return CStr(f.dgvRequests.Rows(iRow).Cells("Status").Value)
-    End Function
-
-    Private Shared Function Shown(f As frmMain, iRequest As Integer, Optional sColumn As String = "Val_Int16_US") As String()
-        Return f.dgvValues.Rows.Cast(Of DataGridViewRow)().Where(Function(r) CInt(r.Cells("RequestID").Value) = iRequest).Select(Function(r) CStr(r.Cells(sColumn).Value)).ToArray()
-    End Function
 
     ''' <summary>
     ''' Connects with the saved channel: no dialog but the notice on stopped FBoxes.
@@ -98,7 +97,7 @@ Public Class GatewayTests
 
     <Fact>
     Public Sub Polling_ReadsRegistersAndCoils_WritesBack_ReportsDriverErrors_AndKeepsTheLinkAlive()
-        File.AppendAllText(SettingsPath, vbLf & "[Connector]" & vbLf & "Type=Serial" & vbLf & "ChannelNum=1" & vbLf & "DB=4000" & vbLf)
+        SaveConnector("Serial", 1, 4000)
         AddRequest("Active=1", "DeviceAddress=1", "Function=3", "MediaAddress=5000", "MediaOffset=0", "MediaCount=2")
         RunAsAddOn(AddressOf Polling)
     End Sub
@@ -110,14 +109,7 @@ Public Class GatewayTests
         Assert.True(WaitFor(Function() Status(f, 3) <> "Waiting"))
         Assert.Equal("Address (5000)", Status(f, 3))
 
-        WithDialog(Sub() ClickCell(f.dgvRequests, 2, "Edit"),
-                   Sub(dlg)
-                       Dim grid As DataGridView = AllControls(dlg).OfType(Of DataGridView)().First()
-                       TypeIntoCell(grid, 0, "edit_Int16", "311")
-                       TypeIntoCell(grid, 1, "edit_Int16", "322")
-                       Press(dlg, "Send")
-                       Press(dlg, "Close")
-                   End Sub)
+        SendEditedValues(f, 2, "311", "322")
         Assert.True(WaitFor(Function() Shown(f, 0).Take(2).SequenceEqual({"311", "322"})), String.Join(",", Shown(f, 0)))
 
         Assert.True(WaitFor(Function() Log().Contains("TX - Send KeepAlive"), 15000))
@@ -131,7 +123,7 @@ Public Class GatewayTests
 
     <Fact>
     Public Sub ChangePortSettings_OverrideAndRestore_ReachTheDriver()
-        File.AppendAllText(SettingsPath, vbLf & "[Connector]" & vbLf & "Type=Serial" & vbLf & "ChannelNum=1" & vbLf & "DB=4000" & vbLf)
+        SaveConnector("Serial", 1, 4000)
         RunAsAddOn(AddressOf ChangePortSettings)
     End Sub
 
@@ -158,7 +150,7 @@ Public Class GatewayTests
 
     <Fact>
     Public Sub Closing_WhileConnected_ClosesTheGateway()
-        File.AppendAllText(SettingsPath, vbLf & "[Connector]" & vbLf & "Type=IP" & vbLf & "ChannelNum=2" & vbLf & "DB=4001" & vbLf)
+        SaveConnector("IP", 2, 4001)
         RunAsAddOn(AddressOf ConnectIP)
         Assert.Contains("Application is closing while Gateway is active; Call ClosePG5", Log())
         Assert.Contains("PG5 Gateway: PG5 closed", Log())

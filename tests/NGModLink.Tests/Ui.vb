@@ -102,6 +102,32 @@ Public Module Ui
 End Module
 
 Public Module GridClicks
+    Public Function Status(f As frmMain, iRow As Integer) As String
+        Return CStr(f.dgvRequests.Rows(iRow).Cells("Status").Value)
+    End Function
+
+    ''' <summary>
+    ''' What the values grid shows of one request, in one column.
+    ''' </summary>
+    Public Function Shown(f As frmMain, iRequest As Integer, Optional sColumn As String = "Val_Int16_US") As String()
+        Return f.dgvValues.Rows.Cast(Of DataGridViewRow)().Where(Function(r) CInt(r.Cells("RequestID").Value) = iRequest).Select(Function(r) CStr(r.Cells(sColumn).Value)).ToArray()
+    End Function
+
+    ''' <summary>
+    ''' Edits the values of a write request as Int16 in its Edit dialog and sends them.
+    ''' </summary>
+    Public Sub SendEditedValues(f As frmMain, iRow As Integer, ParamArray sValues() As String)
+        WithDialog(Sub() ClickCell(f.dgvRequests, iRow, "Edit"),
+                   Sub(dlg)
+                       Dim grid As DataGridView = AllControls(dlg).OfType(Of DataGridView)().First()
+                       For i As Integer = 0 To sValues.Length - 1
+                           TypeIntoCell(grid, i, "edit_Int16", sValues(i))
+                       Next
+                       Press(dlg, "Send")
+                       Press(dlg, "Close")
+                   End Sub)
+    End Sub
+
     ''' <summary>
     ''' Clicks the content of a cell (a button cell's button) as the mouse does.
     ''' </summary>
