@@ -297,8 +297,8 @@ Public Class frmEditValues
                     End If
             End Select
             ' Rebuilds every row so the other formats of the changed words show the new value, once
-            ' the grid has ended the edit, and as while loading, so the refill is no user edit.
-            ' Ignored edits are redrawn from _EditVals.
+            ' the grid has ended the edit, with _formLoading set so the refilled cells are not taken
+            ' as user edits. Ignored edits are redrawn from _EditVals.
             Me.BeginInvoke(New MethodInvoker(Sub()
                                                  _formLoading = True
                                                  LoadValues()        ' update whole table with new values
