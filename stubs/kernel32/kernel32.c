@@ -24,8 +24,9 @@ struct line {
     size_t start, end, next;
 };
 
-/* Copy of path with '\' turned into '/'; the caller frees it. */
-static char *unix_path(const char *path)
+/* Copy of path with '\' turned into '/'; the caller frees it. The SComm
+   stand-in, built with this file, uses it too. */
+char *unix_path(const char *path)
 {
     char *p = strdup(path);
     char *c;

@@ -5,7 +5,7 @@
  * run without Windows and without a PCD. Under Mono, the dllmap entries in
  * App.config send both DLLs to libscomm.so built from this file:
  *
- *     gcc -shared -fPIC -O2 -Wall -o libscomm.so scomm.c
+ *     gcc -shared -fPIC -O2 -Wall -o libscomm.so scomm.c ../kernel32/kernel32.c
  *
  * Only the functions SAIA_PG5 calls on the gateway path are provided. All
  * state is in memory and lasts as long as the process. Functions return 0 on
@@ -15,7 +15,8 @@
  * Channel setup: PcdRdChanSetupFromIni(Ex) reads the keys Channel, Type,
  * Port, BaudRate, Station, IPAddress, TcpPort, Timeout and Retry of one INI
  * section into the open-data record (missing keys give 0 or ""), and fails
- * with PCD_CANTOPEN when the file cannot be read or has no such section.
+ * with PCD_CANTOPEN when none of them can be read there. INI files are read and
+ * written with the kernel32 stand-in's functions, built into this library.
  * PcdWrChanSetupToIni writes the same keys back. Reading the setup also reads
  * _System.sy5 beside the INI file: each line
  *
@@ -150,122 +151,15 @@ static int setup_read, connected, table_ready;
 static unsigned short holding[TABLE], inregs[TABLE];
 static unsigned char coils[TABLE], inputs[TABLE];
 
-/* ---- files and INI text ---- */
+/* ---- files ---- */
 
-/* Copy of path with '\' turned into '/'; the caller frees it. */
-static char *unix_path(const char *path)
-{
-    char *p, *c;
-
-    path = path ? path : "";
-    if ((p = malloc(strlen(path) + 1)))
-        for (c = strcpy(p, path); *c; c++)
-            if (*c == '\\')
-                *c = '/';
-    return p;
-}
-
-/* Whole file as a NUL-terminated malloc'd string, or NULL. */
-static char *slurp(const char *path)
-{
-    char *name = unix_path(path), *text = NULL;
-    FILE *f = name && *name ? fopen(name, "rb") : NULL;
-    long n;
-
-    if (f && fseek(f, 0, SEEK_END) == 0 && (n = ftell(f)) >= 0 &&
-        fseek(f, 0, SEEK_SET) == 0 && (text = malloc(n + 1))) {
-        if (fread(text, 1, n, f) != (size_t)n) {
-            free(text);
-            text = NULL;
-        } else
-            text[n] = 0;
-    }
-    if (f)
-        fclose(f);
-    free(name);
-    return text;
-}
-
-/* Next line of *p as [*s, *e) without its end of line; 0 at the end. */
-static int next_line(const char **p, const char **s, const char **e)
-{
-    const char *nl;
-
-    if (!**p)
-        return 0;
-    *s = *p;
-    nl = strchr(*p, '\n');
-    *p = nl ? nl + 1 : *p + strlen(*p);
-    *e = nl ? nl : *p;
-    if (*e > *s && (*e)[-1] == '\r')
-        (*e)--;
-    return 1;
-}
-
-static void trim(const char **s, const char **e)
-{
-    while (*s < *e && isspace((unsigned char)**s))
-        (*s)++;
-    while (*e > *s && isspace((unsigned char)(*e)[-1]))
-        (*e)--;
-}
-
-/* [s, e) equals word, ignoring ASCII case. */
-static int range_is(const char *s, const char *e, const char *word)
-{
-    return strlen(word) == (size_t)(e - s) && strncasecmp(s, word, e - s) == 0;
-}
-
-/* Whether [s, e) is a "[section]" line; [*s, *e) becomes the trimmed name. */
-static int section_line(const char **s, const char **e)
-{
-    const char *close;
-
-    trim(s, e);
-    if (*s == *e || **s != '[' || !(close = memchr(*s, ']', *e - *s)))
-        return 0;
-    (*s)++;
-    *e = close;
-    trim(s, e);
-    return 1;
-}
-
-/* Splits a "key=value" line into trimmed key [*s, *ke) and value [*v, *e). */
-static int key_line(const char **s, const char **e, const char **ke, const char **v)
-{
-    const char *eq;
-
-    trim(s, e);
-    if (*s == *e || **s == ';' || **s == '#' || !(eq = memchr(*s, '=', *e - *s)))
-        return 0;
-    *ke = eq;
-    *v = eq + 1;
-    trim(s, ke);
-    trim(v, e);
-    return 1;
-}
-
-/* Whether text has the section; the value of key (if any) in it goes to out. */
-static int ini_get(const char *text, const char *section, const char *key,
-                   char *out, size_t size)
-{
-    const char *p = text, *s, *e, *ke, *v;
-    int in = 0, found = 0;
-
-    out[0] = 0;
-    if (!strncmp(p, "\xEF\xBB\xBF", 3))
-        p += 3;
-    while (next_line(&p, &s, &e)) {
-        if (section_line(&s, &e)) {
-            in = range_is(s, e, section);
-            found |= in;
-        } else if (in && key && key_line(&s, &e, &ke, &v) && range_is(s, ke, key)) {
-            snprintf(out, size, "%.*s", (int)(e - v), v);
-            return 1;
-        }
-    }
-    return found;
-}
+/* The INI functions and the path helper of the kernel32 stand-in
+   (stubs/kernel32), built into this library too. */
+char *unix_path(const char *path);
+int GetPrivateProfileStringA(const char *section, const char *key, const char *def,
+                             char *buffer, int size, const char *file);
+int WritePrivateProfileStringA(const char *section, const char *key, const char *value,
+                               const char *file);
 
 /* Optional sign and decimal digits filling all of [s, e). */
 static int int_of(const char *s, const char *e, long *value)
@@ -368,8 +262,8 @@ static void gateway_line(const char *s, const char *e)
 /* Learns the ModLink blocks from _System.sy5 in the folder of ini. */
 static void learn_blocks(const char *ini)
 {
-    char *dir = unix_path(ini), *slash, *path, *text;
-    const char *p, *s, *e;
+    char *dir = unix_path(ini), *slash, *path, line[1024];
+    FILE *f;
 
     if (!dir)
         return;
@@ -381,10 +275,10 @@ static void learn_blocks(const char *ini)
     path = malloc(strlen(dir) + sizeof "_System.sy5");
     if (path) {
         sprintf(path, "%s_System.sy5", dir);
-        if ((text = slurp(path))) {
-            for (p = text; next_line(&p, &s, &e);)
-                gateway_line(s, e);
-            free(text);
+        if ((f = fopen(path, "r"))) {
+            while (fgets(line, sizeof line, f))
+                gateway_line(line, line + strcspn(line, "\r\n"));
+            fclose(f);
         }
     }
     free(path);
@@ -532,20 +426,28 @@ static void driver_react(unsigned int *w)
 
 /* ---- channel setup ---- */
 
+/* Fills data from the setup keys of section; fails when none of them can be
+   read there (no file, no section, no key). */
 static int read_setup(const char *file, const char *section, struct pcdopendata *data)
 {
-    char *text = slurp(file), value[64];
+    struct pcdopendata setup;
+    char value[64];
     unsigned int a, b, c, d;
     char *base;
     size_t i;
+    int found = 0;
 
-    if (!text || !section || !data || !ini_get(text, section, NULL, value, sizeof value)) {
-        free(text);
+    if (!file || !section || !data)
         return PCD_CANTOPEN;
-    }
+    setup = *data;
     for (i = 0; i < N_KEYS; i++) {
-        base = (char *)data + setup_keys[i].off;
-        ini_get(text, section, setup_keys[i].name, value, sizeof value);
+        base = (char *)&setup + setup_keys[i].off;
+        /* "\n" marks a missing key: no INI value holds an end of line. */
+        GetPrivateProfileStringA(section, setup_keys[i].name, "\n", value, sizeof value, file);
+        if (value[0] == '\n')
+            value[0] = 0;
+        else
+            found = 1;
         switch (setup_keys[i].kind) {
         case K_STR:
             snprintf(base, 64, "%s", value);
@@ -561,10 +463,12 @@ static int read_setup(const char *file, const char *section, struct pcdopendata 
             break;
         }
     }
-    if (sscanf(data->DeviceName, "%u.%u.%u.%u", &a, &b, &c, &d) == 4)
-        data->ReqStation.IpAddress = a << 24 | (b & 255) << 16 | (c & 255) << 8 | (d & 255);
-    snprintf(data->Section, sizeof data->Section, "%s", section);
-    free(text);
+    if (!found)
+        return PCD_CANTOPEN;
+    if (sscanf(setup.DeviceName, "%u.%u.%u.%u", &a, &b, &c, &d) == 4)
+        setup.ReqStation.IpAddress = a << 24 | (b & 255) << 16 | (c & 255) << 8 | (d & 255);
+    snprintf(setup.Section, sizeof setup.Section, "%s", section);
+    *data = setup;
     learn_blocks(file);
     setup_read = 1;
     return PCD_OK;
@@ -603,61 +507,21 @@ static void key_value(size_t i, const struct pcdopendata *data, char *out, size_
     }
 }
 
-static void write_keys(FILE *f, const struct pcdopendata *data, const char *eol)
+/* Writes the setup keys into section of file, as WritePrivateProfileString
+   does: other lines are kept, a missing file or section is added. */
+int PcdWrChanSetupToIni(const char *file, const char *section, const struct pcdopendata *data)
 {
     char value[64];
     size_t i;
 
-    for (i = 0; i < N_KEYS; i++) {
-        key_value(i, data, value, sizeof value);
-        fprintf(f, "%s=%s%s", setup_keys[i].name, value, eol);
-    }
-}
-
-/* Rewrites file with the setup keys in section: other lines are kept, the
-   old setup keys of that section dropped, the new ones put right below its
-   header; a missing section is added at the end. */
-int PcdWrChanSetupToIni(const char *file, const char *section, const struct pcdopendata *data)
-{
-    char *text, *name;
-    const char *p, *s, *e, *ls, *le, *ke, *v, *eol;
-    FILE *f;
-    int in = 0, done = 0, header, ours;
-    size_t i;
-
     if (!file || !section || !*section || !data)
         return PCD_BADPARM;
-    text = slurp(file);
-    name = unix_path(file);
-    f = name && *name ? fopen(name, "wb") : NULL;
-    free(name);
-    if (!f) {
-        free(text);
-        return PCD_WRERROR;
+    for (i = 0; i < N_KEYS; i++) {
+        key_value(i, data, value, sizeof value);
+        if (!WritePrivateProfileStringA(section, setup_keys[i].name, value, file))
+            return PCD_WRERROR;
     }
-    eol = text && strstr(text, "\r\n") ? "\r\n" : "\n";
-    for (p = text ? text : ""; next_line(&p, &ls, &le);) {
-        s = ls;
-        e = le;
-        ours = 0;
-        if ((header = section_line(&s, &e)))
-            in = range_is(s, e, section);
-        else if (in && key_line(&s, &e, &ke, &v))
-            for (i = 0; i < N_KEYS; i++)
-                ours |= range_is(s, ke, setup_keys[i].name);
-        if (!ours)
-            fprintf(f, "%.*s%s", (int)(le - ls), ls, eol);
-        if (header && in && !done) {
-            write_keys(f, data, eol);
-            done = 1;
-        }
-    }
-    if (!done) {
-        fprintf(f, "[%s]%s", section, eol);
-        write_keys(f, data, eol);
-    }
-    free(text);
-    return fclose(f) ? PCD_WRERROR : PCD_OK;
+    return PCD_OK;
 }
 
 /* ---- connection, status and data blocks ---- */
