@@ -5,14 +5,12 @@
 Public Class DirectModbusTests
     Implements IDisposable
 
-    Private ReadOnly _marker As String = Path.Combine(BinDir, "UseDirectModbus_X")
-
     Public Sub New()
-        File.WriteAllText(_marker, "")
+        OfferDirectModbus(True)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        File.Delete(_marker)
+        OfferDirectModbus(False)
     End Sub
 
     Private Shared Function Direct(sProtocol As String, sPortKey As String, ParamArray sRequests() As String) As String

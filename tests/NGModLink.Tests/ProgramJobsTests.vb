@@ -165,7 +165,7 @@ Public Class ProgramJobsTests
 
     <Fact>
     Public Sub SettingsDialog_RefusesBadValues_AndSavesEveryField()
-        File.WriteAllText(Path.Combine(BinDir, "UseDirectModbus_X"), "")
+        OfferDirectModbus(True)
         Try
             Dim sFile As String = WriteSettings("settings", Requests(0))
             RunProgram(AddressOf EditSettings, sFile)
@@ -174,7 +174,7 @@ Public Class ProgramJobsTests
                 Assert.Contains(sLine, sText)
             Next
         Finally
-            File.Delete(Path.Combine(BinDir, "UseDirectModbus_X"))
+            OfferDirectModbus(False)
         End Try
     End Sub
 

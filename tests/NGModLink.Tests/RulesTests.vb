@@ -84,7 +84,7 @@ Public Class RulesTests
 
     <Fact>
     Public Sub PollCycle_SendsASingleShotFirst_ThenTheActiveRequestsInTurn()
-        File.WriteAllText(Path.Combine(BinDir, "UseDirectModbus_X"), "")
+        OfferDirectModbus(True)
         Try
             Dim sRequests() As String = {Requests(3),
                 Req(0, "Active=1", "IPAddress=127.0.0.1", "Function=3", "MediaCount=1"),
@@ -93,7 +93,7 @@ Public Class RulesTests
             RunProgram(AddressOf PollOrderWithIP, WriteSettings("poll-tcp", {"[Connection]", "Type=1", "Protocol=1"}.Concat(sRequests).ToArray()))
             RunProgram(AddressOf PollWithoutIP, WriteSettings("poll-rtu", {"[Connection]", "Type=1", "Protocol=0"}.Concat(sRequests).ToArray()))
         Finally
-            File.Delete(Path.Combine(BinDir, "UseDirectModbus_X"))
+            OfferDirectModbus(False)
         End Try
     End Sub
 

@@ -26,6 +26,14 @@ Public Module TestFiles
         Return "[Requests]" & vbLf & "RequestCount=" & iCount
     End Function
 
+    ''' <summary>
+    ''' Lays the direct Modbus marker file beside the program, or takes it away.
+    ''' </summary>
+    Public Sub OfferDirectModbus(bOffered As Boolean)
+        Dim sMarker As String = Path.Combine(BinDir, "UseDirectModbus_X")
+        If bOffered Then File.WriteAllText(sMarker, "") Else File.Delete(sMarker)
+    End Sub
+
     Public Function Log() As String
         Return File.ReadAllText(Path.Combine(DataDir, "Log", "NGModLink.log"))
     End Function
