@@ -92,16 +92,17 @@ Public Class frmEditValues
 
     End Sub
     ''' <summary>
-    ''' Joins two 16-bit words into a signed 32-bit text, with the first argument as the high word.
-    ''' For example, 1 and 2 give 65538, and 65535 and 65535 give 0xFFFFFFFF, shown as -1. Results
-    ''' above 32 unsigned bits return "Overflow".
+    ''' Joins two 16-bit words into a signed 32-bit text, with the first argument as the high word
+    ''' and the low word taken as its 16 bits, so -7 counts as 65529. For example, 1 and 2 give
+    ''' 65538, and 65535 and 65535 give 0xFFFFFFFF, shown as -1. Results above 32 unsigned bits
+    ''' return "Overflow".
     ''' </summary>
     Private Function getInt32(ByVal iVal1 As Integer, ByVal iVal2 As Integer) As String
         Dim lVal As Long
         Try
             lVal = iVal1
             lVal = lVal << 16
-            lVal = lVal Or iVal2
+            lVal = lVal Or (iVal2 And 65535)
             If lVal <= 4294967295 And lVal >= 0 Then
                 getInt32 = Convert.ToInt32(lVal.ToString("X"), 16).ToString
             ElseIf lVal < 0 Then ' < 0

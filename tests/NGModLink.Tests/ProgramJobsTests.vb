@@ -212,7 +212,7 @@ Public Class ProgramJobsTests
     Public Sub EditValues_ShowsEveryFormat_FollowsAnEdit_AndApplies()
         Dim sFile As String = WriteSettings("edit", ReadAndWrite)
         RunProgram(AddressOf EditValues, sFile)
-        Assert.Contains("EditValues=1;0", File.ReadAllText(sFile))
+        Assert.Contains("EditValues=1;-7", File.ReadAllText(sFile))
     End Sub
 
     Private Shared Sub EditValues(f As frmMain)
@@ -227,13 +227,15 @@ Public Class ProgramJobsTests
                        Assert.Equal("0", grid.Rows(1).Cells("edit_Int16").Value)
                        TypeIntoCell(grid, 0, "edit_Int16", "1")
                        Assert.Equal("65536", grid.Rows(0).Cells("edit_Int32_BE").Value)
+                       TypeIntoCell(grid, 1, "edit_Int16", "-7")
+                       Assert.Equal("131065", grid.Rows(0).Cells("edit_Int32_BE").Value)
                        sBad = WithDialog(Sub() TypeIntoCell(grid, 1, "edit_Int16", "abc"), Sub(msg) Press(msg, "OK"))
                        grid.CancelEdit()
                        Press(dlg, "Apply")
                        Press(dlg, "Close")
                    End Sub)
         Assert.Contains("Edit Value needs to be numeric", sBad)
-        Assert.Equal({1, 0}, RequestList(f)(1).EditValues.Values)
+        Assert.Equal({1, -7}, RequestList(f)(1).EditValues.Values)
         f.SaveToolStripMenuItem.PerformClick()
     End Sub
 
