@@ -557,6 +557,7 @@ Partial Class frmSettings
         Me.Controls.Add(Me.btnCancel)
         Me.Controls.Add(Me.gpbModbus)
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
+        Me.KeyPreview = True
         Me.MaximumSize = New System.Drawing.Size(456, 440)
         Me.MinimumSize = New System.Drawing.Size(456, 440)
         Me.Name = "frmSettings"

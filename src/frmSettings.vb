@@ -425,21 +425,29 @@ Public Class frmSettings
 
     ''' <summary>
     ''' The buttons sit 6 px below the connection group, which starts at y 291. With direct allowed,
-    ''' 291 + 155 = 446 puts the buttons at 452. Otherwise, 291 + 70 = 361 puts them at 367.
+    ''' 291 + 187 = 478 puts the buttons at 484. Otherwise, 291 + 70 = 361 puts them at 367. These
+    ''' are pixels of the designed font size (6 x 13), scaled to the font size the form was laid out
+    ''' in, and the form's client area is made to fit the groups and the buttons.
     ''' </summary>
     Private Sub AdaptPositions()
         Try
+            Dim sx As Single = CurrentAutoScaleDimensions.Width / 6
+            Dim sy As Single = CurrentAutoScaleDimensions.Height / 13
             If EditSettings.Connection.AllowDirect Then
-                Me.Size = New System.Drawing.Size(456, 524)
-                gpbConnection.Size = New Size(412, 155)
-                btnCancel.Location = New Point(272, 452)
-                btnOK.Location = New Point(352, 452)
+                gpbConnection.Size = New Size(CInt(412 * sx), CInt(187 * sy))
+                btnCancel.Location = New Point(CInt(272 * sx), CInt(484 * sy))
+                btnOK.Location = New Point(CInt(352 * sx), CInt(484 * sy))
             Else
-                Me.Size = New System.Drawing.Size(456, 412)
-                gpbConnection.Size = New Size(412, 70)
-                btnCancel.Location = New Point(268, 367)
-                btnOK.Location = New Point(349, 367)
+                gpbConnection.Size = New Size(CInt(412 * sx), CInt(70 * sy))
+                btnCancel.Location = New Point(CInt(268 * sx), CInt(367 * sy))
+                btnOK.Location = New Point(CInt(349 * sx), CInt(367 * sy))
             End If
+            ' The form keeps a fixed size, as the designer's equal MinimumSize and MaximumSize give it,
+            ' but one that fits.
+            Me.MaximumSize = New Size
+            Me.ClientSize = New Size(gpbView.Right + gpbView.Left, btnOK.Bottom + gpbModbus.Top)
+            Me.MinimumSize = Me.Size
+            Me.MaximumSize = Me.Size
         Catch exc As Exception
 
         End Try

@@ -176,6 +176,27 @@ Public Class ProgramJobsTests
         Finally
             OfferDirectModbus(False)
         End Try
+        RunProgram(AddressOf SettingsWithoutDirect)
+    End Sub
+
+    ''' <summary>
+    ''' Every control shown lies whole inside its parent, and OK and Cancel below the connection group.
+    ''' </summary>
+    Private Shared Sub AssertLaidOut(dlg As Form)
+        For Each c In AllControls(dlg).Where(Function(x) x.Visible)
+            Assert.True(c.Parent.ClientRectangle.Contains(c.Bounds), c.Name & " " & c.Bounds.ToString() & " outside " & c.Parent.ClientRectangle.ToString())
+        Next
+        Dim iConnectionBottom As Integer = AllControls(dlg).First(Function(x) x.Name = "gpbConnection").Bottom
+        Assert.All(AllControls(dlg).OfType(Of Button)(), Sub(b) Assert.True(b.Top > iConnectionBottom, b.Text))
+    End Sub
+
+    Private Shared Sub SettingsWithoutDirect(f As frmMain)
+        WithDialog(Sub() f.SettingsToolStripMenuItem.PerformClick(),
+                   Sub(dlg)
+                       AssertLaidOut(dlg)
+                       PressKey(dlg, Keys.Escape)
+                       Assert.True(WaitFor(Function() Not dlg.Visible))
+                   End Sub)
     End Sub
 
     Private Shared Sub EditSettings(f As frmMain)
@@ -184,6 +205,7 @@ Public Class ProgramJobsTests
                    Sub(dlg)
                        Dim c = Function(sName As String) AllControls(dlg).First(Function(x) x.Name = sName)
                        CType(c("rbtConnDirect"), RadioButton).Checked = True
+                       AssertLaidOut(dlg)
                        CType(c("cmbConnProtocol"), ComboBox).SelectedIndex = 2
                        CType(c("cmbConnUART"), ComboBox).SelectedIndex = 0
                        CType(c("cmbConnBaud"), ComboBox).SelectedIndex = 2

@@ -72,6 +72,14 @@ Public Module Ui
         btn.PerformClick()
     End Sub
 
+    ''' <summary>
+    ''' Presses a key in the focused control of a form, as the keyboard does.
+    ''' </summary>
+    Public Sub PressKey(dlg As Form, key As Keys)
+        Dim m As Message = Message.Create(dlg.ActiveControl.Handle, &H100, New IntPtr(key), IntPtr.Zero)
+        GetType(Control).GetMethod("ProcessKeyMessage", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(dlg.ActiveControl, New Object() {m})
+    End Sub
+
     Public Function AllControls(parent As Control) As IEnumerable(Of Control)
         Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)))
     End Function
