@@ -199,7 +199,7 @@ Public Class ModbusValue
                 ' -1, and 40000 gives -25536.
                 ii = Convert.ToInt16(Value.ToString("X"), 16)
                 Return ii.ToString
-            ElseIf Value > -65535 Then
+            ElseIf Value < 0 And Value > -65535 Then
                 i = Value.ToString("X")
                 If i.Length > 4 Then
                     i = i.Substring(i.Length - 4)
@@ -748,9 +748,7 @@ Public Class ModbusValue
             newMbVal.IPAddress = IPAddress
             newMbVal.MediaBaseAddress = MediaBaseAddress
             newMbVal.MediaAddressOffset = MediaAddressOffset
-            ' ModbusFnc is assigned directly rather than through setFunction, so the copy's
-            ' ModbusMedia stays "Undefined" and its ModbusMediaShort stays unset.
-            newMbVal.ModbusFnc = ModbusFnc
+            newMbVal.setFunction(ModbusFnc)
             newMbVal.NextValue = NextValue
             newMbVal.Value = Value
             Return newMbVal

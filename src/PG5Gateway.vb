@@ -422,7 +422,7 @@ Public Class PG5Gateway
                         _currentRequest.ErrorCode = 0
                     ElseIf _currentRequest.ModFunction = ModbusFunctions.RdCoil Or _currentRequest.ModFunction = ModbusFunctions.RdDiscInput Then
                         ' Bytes 0 through MediaRange \ 8 are read; with MediaRange 10 that is two
-                        ' bytes, covering offsets 0 to 15, of which 0 to 10 are kept.
+                        ' bytes, covering offsets 0 to 15, of which 0 to 9 are kept.
                         Dim maxBytes As Integer = _currentRequest.MediaRange \ 8
                         Dim longByteIdx As Integer
                         For iCount = 0 To maxBytes
@@ -437,7 +437,7 @@ Public Class PG5Gateway
                                 If offset <= _currentRequest.MediaRange Then
                                     Dim bufOffset = iCount Mod 8
                                     If bArray(byteIdx) Then bufVal = 1 Else bufVal = 0
-                                    If _currentRequest.MediaRange > iCount Then
+                                    If _currentRequest.MediaRange > offset Then
                                         res = New ModbusValue(_currentRequest.ID, _currentRequest.DeviceID, offset)
                                         res.setFunction(_currentRequest.ModFunction)
                                         res.IPAddress = _currentRequest.IPAddress

@@ -321,7 +321,7 @@ Public Class SAIA_PG5
     Private Declare Function PcdGetOnboardInfo Lib "Sload52.dll" Alias "_PcdGetOnboardInfo@8" (ByVal ConnNum As Integer, ByRef PCD_INFO As PCD_ONBOARDINFO) As Integer
 
     'Show the PCD Connexion Dialog
-    Private Declare Function PcdConnectionDialog Lib "ScommUsr52.dll" (ByVal hParentWnd As Integer, ByVal PCDOPENDATA As tagPCDOPENDATA) As Integer
+    Private Declare Function PcdConnectionDialog Lib "ScommUsr52.dll" (ByVal hParentWnd As Integer, ByRef PCDOPENDATA As tagPCDOPENDATA) As Integer
 
     Private Declare Function PcdRdByte Lib "ScommDll52.dll" (ByVal ConnNum As Integer, ByVal Addresss As Integer, ByVal Number As Integer, ByRef lpcDataDst As RegisterToBytes) As Integer
 
@@ -464,9 +464,8 @@ Public Class SAIA_PG5
             'Modify the current director to the PG5 directory
             If Not MoveCurDirToPG5() Then Return False
 
-            ' On the .ini path no driver call has run yet in this method, so this tests the
-            ' Ret_Long left by the previous call on this instance.
-            If Ret_Long <> 0 Then
+            ' The channel named in an .ini file is read from that file.
+            If iniFile.Length <> 0 Then
                 Ret_Long = PcdRdChanSetupFromIniEx(iniFile, iniFile, channel, PCDOPENDATA)
 
             End If
@@ -477,6 +476,7 @@ Public Class SAIA_PG5
             Else
                 COM_ERROR_HANDLER(Ret_Long)
                 PCD.ErrMsg = "Read Channel Settings Error : " & Err.Description
+                Return False
 
             End If
 
@@ -1061,11 +1061,13 @@ Public Class SAIA_PG5
 
                     If Ret_Long = 0 Then
                         ' The 32-bit register is split most significant byte first, so 0x31323334
-                        ' gives Char0..Char3 = 0x31, 0x32, 0x33, 0x34.
-                        c.Char0 = CByte(PCDRegister(0) \ (256 ^ 3))
-                        c.Char1 = CByte((PCDRegister(0) Mod (256 ^ 3)) \ (256 ^ 2))
-                        c.Char2 = CByte((PCDRegister(0) Mod (256 ^ 2)) \ 256)
-                        c.Char3 = CByte(PCDRegister(0) Mod 256)
+                        ' gives Char0..Char3 = 0x31, 0x32, 0x33, 0x34. It is taken unsigned, so a
+                        ' top byte of 0x80 or more stays a byte.
+                        Dim uReg As Long = PCDRegister(0) And &HFFFFFFFFL
+                        c.Char0 = CByte(uReg \ (256 ^ 3))
+                        c.Char1 = CByte((uReg Mod (256 ^ 3)) \ (256 ^ 2))
+                        c.Char2 = CByte((uReg Mod (256 ^ 2)) \ 256)
+                        c.Char3 = CByte(uReg Mod 256)
 
                         ' Each byte must be an ASCII digit (48 to 57) so CInt can parse the four
                         ' characters. With the example above that gives "1234" and BooterVers
@@ -1398,7 +1400,7 @@ Public Class SAIA_PG5
     ''' <summary>
     ''' Maps the handshake word to ChannelReady. 100 requests readiness and waits for 101, 101 is
     ''' already ready, 103 polls for up to about 3 seconds, and 199 is fatal. Every other value is
-    ''' taken as ready.
+    ''' taken as ready, unless the handshake could not be read.
     ''' </summary>
     Friend Function ModLink_SetReady() As Boolean
         Try
@@ -1418,8 +1420,8 @@ Public Class SAIA_PG5
                     Gateway.ChannelReady = False
 
                 Case Else
-                    Gateway.ChannelReady = True
-                    Return True
+                    Gateway.ChannelReady = (Ret_Long = 0)
+                    Return Gateway.ChannelReady
             End Select
 
             Return Gateway.ChannelReady
@@ -1724,7 +1726,7 @@ Public Class SAIA_PG5
         Try
             ReDim PCDRegister(1)
             ' A failed read returns 0, never one of the handshake values tested in
-            ' ModLink_SetReady.
+            ' ModLink_SetReady, and leaves its error in Ret_Long.
             Ret_Long = PcdRdDBItem(NewConnection, Gateway.Connector.DBAddress, PCD_DIFF, 1, PCDRegister(0))
             If Ret_Long = 0 Then
                 Return CLng(PCDRegister(0))

@@ -64,7 +64,8 @@ Public Class frmEditValues
             dgvEditValues.Rows.Clear()
             For i = 0 To _EditVals.Count - 1
                 sRow(POS_Index) = i
-                sRow(POS_INT16_S) = _EditVals(i)
+                ' The word shows as signed 16 bits, as the Int 16 column takes it back.
+                sRow(POS_INT16_S) = BitConverter.ToInt16(BitConverter.GetBytes(_EditVals(i)), 0)
                 sRow(POS_ASCII16_S) = getASCII(_EditVals(i))
                 If i Mod 2 = 0 Then ' even index number allows to enter 32 bit values
                     ' The last even row has no partner word, so its 32-bit columns pair its word

@@ -292,7 +292,7 @@ Partial Public Class frmMain
                     sDataIn = getPG5Folder(sCmdLineArg)
                     iPG5Vers = getiPG5Vers(sCmdLineArg)
                     ' The first two digits after "PG5=" are taken, e.g. "PG5=21266" gives "21".
-                    PG5MainVers = sCmdLineArg.Substring(4, 2)
+                    PG5MainVers = Mid(sCmdLineArg, 5, 2)
                     newLogEvent(LogTypes.INFO, "Using passed PG5 version '" & iPG5Vers & "'", "")
                     PG5AddOn = True
                 ElseIf sCmdLineArg.EndsWith(".ngld", StringComparison.OrdinalIgnoreCase) Then
@@ -369,6 +369,7 @@ Partial Public Class frmMain
             End If
 
         Catch exErr As Exception
+            newLogEvent(LogTypes.EROR, "setFiles error: " & exErr.Message, "")
         End Try
 
     End Sub
@@ -566,6 +567,7 @@ Partial Public Class frmMain
                             ' Values are identified by request index, device and position within
                             ' the request's range.
                             blValue = New ModbusValue(iRequestIndex, ClMRequest.DeviceID, iValueIndex)
+                            blValue.IPAddress = ClMRequest.IPAddress
                             blValue.MediaBaseAddress = ClMRequest.MediaAddress
                             blValue.MediaAddressOffset = ClMRequest.MediaOffset
                             blValue.setFunction(ClMRequest.ModFunction)

@@ -82,6 +82,7 @@ Partial Public Class frmMain
                         Else
                             'add value
                             rVal = New ModbusValue(editReq.ID, editReq.DeviceID, i)
+                            rVal.IPAddress = editReq.IPAddress
                             rVal.MediaBaseAddress = editReq.MediaAddress
                             rVal.MediaAddressOffset = editReq.MediaOffset
                             rVal.setFunction(editReq.ModFunction)
@@ -307,6 +308,7 @@ Partial Public Class frmMain
             setGatewayStatus()
 
         Catch ex As Exception
+            newLogEvent(LogTypes.EROR, "ConnectModLink error: " & ex.Message, "")
         End Try
     End Sub
 

@@ -334,12 +334,12 @@ Partial Public Class frmMain
                 End If
             End If
             ' The save question appears on every close, whether or not anything changed. Any
-            ' exception here is swallowed and closing goes on.
+            ' exception here is logged and closing goes on.
             If (MessageBox.Show("Do you want to save the the configuration?", DisplayName, MessageBoxButtons.YesNo, MessageBoxIcon.Question) = Windows.Forms.DialogResult.Yes) Then
                 SaveSettings()
             End If
         Catch ex As Exception
-
+            newLogEvent(LogTypes.EROR, "frmMain_Closing error: " & ex.Message, "")
         End Try
     End Sub
 
@@ -540,7 +540,7 @@ Partial Public Class frmMain
             ' rows.
             _SelectedValueColumn = dgvValues.Columns(e.ColumnIndex).Name
 
-            If e.ColumnIndex >= 5 Then
+            If e.ColumnIndex >= 6 Then
                 InfoToolStripMenuItem.Text = "Value info..."
             Else
                 InfoToolStripMenuItem.Text = "Request info..."

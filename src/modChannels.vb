@@ -7,6 +7,7 @@ Module modChannels
     ''' PCD.ErrMsg holds the reason and the list keeps whatever was added before the failure.
     ''' </summary>
     Friend Function getChannelsSymbol() As Boolean
+        Dim TextReader As System.IO.StreamReader = Nothing
         Try
             Dim ChannelSymbol As ModLink_Connector
             Dim ChannelType As String
@@ -19,7 +20,7 @@ Module modChannels
             If File.Exists(sPG5File) Then
                 Dim sLine As String
                 ' Encoding.Default reads the file in the system ANSI code page.
-                Dim TextReader As New System.IO.StreamReader(sPG5File, System.Text.Encoding.Default)
+                TextReader = New System.IO.StreamReader(sPG5File, System.Text.Encoding.Default)
                 Dim LineDescr() As String
                 ' Peek is -1 at end of file, and a null character also ends the scan.
                 Do While TextReader.Peek > 0
@@ -60,6 +61,7 @@ Module modChannels
                                     Else
                                         ' One bad name aborts the whole scan.
                                         PCD.ErrMsg = "Invalid Channel symbol num (" & ChannelNum & ")  in the current PG5 project ! The used channel type is probably not implemented in NG-MScan2."
+                                        TextReader.Close()
                                         Return False
                                     End If
                                 End If
@@ -78,6 +80,7 @@ Module modChannels
             End If
             Return True
         Catch ex As Exception
+            If TextReader IsNot Nothing Then TextReader.Close()
             PCD.ErrMsg = "Get symbol Error : " & ex.Message
             Return False
         End Try

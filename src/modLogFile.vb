@@ -149,7 +149,7 @@ Module modLogFile
         Try
             lRet = WritePrivateProfileString(strSection, strKey, strValue, strIniFile)
         Catch ex As Exception
-            lRet = 1
+            lRet = 0
         End Try
         Return lRet
     End Function
@@ -162,7 +162,7 @@ Module modLogFile
             ' by null characters.
             lRet = WritePrivateProfileSection(strSection, strValue, strIniFile)
         Catch ex As Exception
-            lRet = 1
+            lRet = 0
         End Try
         Return lRet
     End Function
