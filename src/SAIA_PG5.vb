@@ -1421,7 +1421,6 @@ Public Class SAIA_PG5
 
                 Case Else
                     Gateway.ChannelReady = (Ret_Long = 0)
-                    Return Gateway.ChannelReady
             End Select
 
             Return Gateway.ChannelReady

@@ -61,7 +61,6 @@ Module modChannels
                                     Else
                                         ' One bad name aborts the whole scan.
                                         PCD.ErrMsg = "Invalid Channel symbol num (" & ChannelNum & ")  in the current PG5 project ! The used channel type is probably not implemented in NG-MScan2."
-                                        TextReader.Close()
                                         Return False
                                     End If
                                 End If
@@ -73,16 +72,16 @@ Module modChannels
                         End If
                     End If
                 Loop
-                TextReader.Close()
             Else
                 PCD.ErrMsg = "Invalid _System.sy5 file : " & sPG5File
                 Return False
             End If
             Return True
         Catch ex As Exception
-            If TextReader IsNot Nothing Then TextReader.Close()
             PCD.ErrMsg = "Get symbol Error : " & ex.Message
             Return False
+        Finally
+            If TextReader IsNot Nothing Then TextReader.Close()
         End Try
     End Function
 
