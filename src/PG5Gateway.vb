@@ -164,14 +164,14 @@ Public Class PG5Gateway
                 ' Handshake 100 or 199 closes the driver link instead of writing the keep-alive
                 ' value.
                 Select Case PG5Connector.ModLink_GetHandshake()
-                    Case 100
+                    Case PCD_HSDriver.Free
                         PG5Connector.PCD_DISCONNECT_SCOM()
-                    Case 199
+                    Case PCD_HSDriver.FatalError
                         PG5Connector.PCD_DISCONNECT_SCOM()
                     Case Else
                         ' Returns True only when handshake 8 was written; any failed write
                         ' disconnects, and every other path returns False.
-                        If PG5Connector.ModLink_SetHandshake(8) Then
+                        If PG5Connector.ModLink_SetHandshake(PCD_HSClient.KeepAlive) Then
                             RaiseEvent NewCommEvent(CommTypes.TX, "Send KeepAlive", 1)
                             Return True
                         Else
@@ -271,7 +271,7 @@ Public Class PG5Gateway
             If PCD.Connected Then
                 ' Handshake 0 is written while the link is still up; the disconnect follows even
                 ' if that write fails.
-                If PG5Connector.ModLink_SetHandshake(0) Then
+                If PG5Connector.ModLink_SetHandshake(PCD_HSClient.Ended) Then
                     RaiseEvent NewCommEvent(CommTypes.RX, "PG5 closed at " & CStr(Date.Now), 100)
                 Else
                     RaiseEvent NewCommEvent(CommTypes.Error, "PG5 closed (DB handshake Error) at " & CStr(Date.Now), 100)
@@ -435,7 +435,6 @@ Public Class PG5Gateway
                             For byteIdx As Integer = 0 To 7
                                 Dim offset = (8 * iCount) + byteIdx
                                 If offset <= _currentRequest.MediaRange Then
-                                    Dim bufOffset = iCount Mod 8
                                     If bArray(byteIdx) Then bufVal = 1 Else bufVal = 0
                                     If _currentRequest.MediaRange > offset Then
                                         res = New ModbusValue(_currentRequest.ID, _currentRequest.DeviceID, offset)

@@ -13,15 +13,6 @@ Public Class SAIA_PG5
 
 #Region "Constants"
 
-    ''' <summary>
-    ''' Several of these codes are also used as plain numbers, so changing a value moves the DB
-    ''' layout. PCD_DIFF (16) is the handshake word offset and a 16-bit shift. PCD_CANTOPEN (17) is
-    ''' the header and port-settings offset. PCD_BADFILE (20) is the request handshake value.
-    ''' PCD_NOTPROG (31) is the data block offset and the last bit index. PCD_LAST_COM (32) is the
-    ''' error offset, the bits per register and a read count. PCD_BADPARM (10) is an item count and
-    ''' a handshake value. PCD_BADPWRD (48) is the lowest ASCII digit. PCD_NOTIMEOUT (67) is a
-    ''' register address. PCD_RUNNING (30) is a poll count.
-    ''' </summary>
     Private Const PCD_OK As Integer = 0
     Private Const PCD_NAK As Integer = 1
     Private Const PCD_COMERR As Integer = 2
@@ -614,7 +605,6 @@ Public Class SAIA_PG5
 
             Else
                 COM_ERROR_HANDLER(Ret_Long)
-                PCD_CONNECT_SCOM = (Ret_Long <> 0)
                 PCD.Connected = False
                 Gateway.ChannelReady = False
                 PCD.Status = PCD_Status.PCD_OFFLINE
@@ -647,7 +637,6 @@ Public Class SAIA_PG5
             Return True
         Catch ex As Exception
             PCD.ErrMsg = "PCD_CONNECT_SCOM Error : __ " & ex.Message
-            PCD_CONNECT_SCOM = True
             PCD.Connected = False
             Gateway.ChannelReady = False
             Return False
@@ -1051,13 +1040,11 @@ Public Class SAIA_PG5
                 End If
             Else
                 If readBooterVers Then
-                    Dim j As Integer
                     Dim c As RegisterToBytes
 
                     ReDim PCDRegister(1)
-                    j = PCD_NOTIMEOUT
-                    ' Type 82 with address PCD_NOTIMEOUT (67) is read as one register.
-                    Ret_Long = PcdRdRTC(NewConnection, 82, j, 1, PCDRegister(0))
+                    ' Type 82 with address 67 is read as one register.
+                    Ret_Long = PcdRdRTC(NewConnection, 82, 67, 1, PCDRegister(0))
 
                     If Ret_Long = 0 Then
                         ' The 32-bit register is split most significant byte first, so 0x31323334
@@ -1072,7 +1059,7 @@ Public Class SAIA_PG5
                         ' Each byte must be an ASCII digit (48 to 57) so CInt can parse the four
                         ' characters. With the example above that gives "1234" and BooterVers
                         ' 1234; any other byte gives 0.
-                        If c.Char0 >= PCD_BADPWRD And c.Char0 < 58 And c.Char1 >= PCD_BADPWRD And c.Char1 < 58 And c.Char2 >= PCD_BADPWRD And c.Char2 < 58 And c.Char3 >= PCD_BADPWRD And c.Char3 < 58 Then
+                        If c.Char0 >= 48 And c.Char0 < 58 And c.Char1 >= 48 And c.Char1 < 58 And c.Char2 >= 48 And c.Char2 < 58 And c.Char3 >= 48 And c.Char3 < 58 Then
                             strBooterVersion = Chr(c.Char0) & Chr(c.Char1) & Chr(c.Char2) & Chr(c.Char3)
                             BooterVers = CInt(strBooterVersion)
                         Else
@@ -1324,14 +1311,14 @@ Public Class SAIA_PG5
         Try
             ReDim PCDRegister(9)
 
-            Ret_Long = PcdRdDBItem(NewConnection, Gateway.Connector.DBAddress, 0, PCD_BADPARM, PCDRegister(0))
+            Ret_Long = PcdRdDBItem(NewConnection, Gateway.Connector.DBAddress, 0, 10, PCDRegister(0))
             If Ret_Long = 0 Then
                 ' Any value other than this fixed marker means the DB at DBAddress is not a
                 ' gateway buffer.
                 If PCDRegister(0) = 1297040451 Then
                     Gateway.Buffer = New ModLink_Buffer(PCDRegister(1))
-                    If Gateway.Buffer.Version < 1 Then
-                        PCD.ErrMsg = "Invalid Buffer versions " & Gateway.Buffer.Version & " < min. DB buffer version " & 1
+                    If Gateway.Buffer.Version < minDBVers Then
+                        PCD.ErrMsg = "Invalid Buffer versions " & Gateway.Buffer.Version & " < min. DB buffer version " & minDBVers
                         newLogEvent(LogTypes.COMM, PCD.ErrMsg, "")
                         Return False
                     Else
@@ -1406,16 +1393,16 @@ Public Class SAIA_PG5
         Try
             Select Case ModLink_GetHandshake()
 
-                Case 100
+                Case PCD_HSDriver.Free
                     Gateway.ChannelReady = setRequestStatus()
 
-                Case 101
+                Case PCD_HSDriver.Ready
                     Gateway.ChannelReady = True
 
-                Case 103
-                    Gateway.ChannelReady = CBool(waitReadyStatus(PCD_RUNNING))
+                Case PCD_HSDriver.Busy
+                    Gateway.ChannelReady = waitReadyStatus(30)
 
-                Case 199
+                Case PCD_HSDriver.FatalError
                     PCD.ErrMsg = "PCD Driver fatal error code !"
                     Gateway.ChannelReady = False
 
@@ -1430,16 +1417,16 @@ Public Class SAIA_PG5
         End Try
     End Function
 
-    Private Function waitReadyStatus(iS_10 As Integer)
+    Private Function waitReadyStatus(iS_10 As Integer) As Boolean
         Try
-            ' Runs iS_10+1 times at 100 ms each, so PCD_RUNNING (30) polls 31 times, about 3.1 s.
+            ' Runs iS_10+1 times at 100 ms each, so 30 gives 31 polls, about 3.1 s.
             ' The message reports iS_10/10 seconds.
             For count = 0 To iS_10
                 ' DoEvents processes pending window messages while polling, so UI handlers can run
                 ' re-entrantly in the middle of this wait.
                 Application.DoEvents()
                 Threading.Thread.Sleep(100)
-                If ModLink_GetHandshake() = 101 Then
+                If ModLink_GetHandshake() = PCD_HSDriver.Ready Then
                     Return True
                 End If
             Next
@@ -1454,7 +1441,7 @@ Public Class SAIA_PG5
     Private Function setRequestStatus() As Boolean
         Try
 
-            If Not ModLink_SetHandshake(1) Then
+            If Not ModLink_SetHandshake(PCD_HSClient.RequestLink) Then
                 Return False
             End If
 
@@ -1462,7 +1449,7 @@ Public Class SAIA_PG5
 
             ' 80 sleeps of 250 ms each is the 20-second limit in the message. The loop gives up
             ' after the 81st sleep.
-            While ModLink_GetHandshake() <> 101
+            While ModLink_GetHandshake() <> PCD_HSDriver.Ready
                 Application.DoEvents()
                 Threading.Thread.Sleep(250)
                 IS_25 += 1
@@ -1483,7 +1470,7 @@ Public Class SAIA_PG5
     Private Function getIntFromBitArray(ByVal bitArray As BitArray) As Integer
         ' CopyTo into one Integer holds at most 32 bits, and bit 0 lands in the least significant
         ' bit.
-        If bitArray.Length > PCD_LAST_COM Then
+        If bitArray.Length > 32 Then
             Throw New ArgumentException("Argument length shall be at most 32 bits.")
         End If
 
@@ -1537,8 +1524,8 @@ Public Class SAIA_PG5
 
                         ' Coil i*32+j is set at bit j of register i before ReverseBitArray runs. j
                         ' runs 0..31, so each register takes 32 coils.
-                        For j As Integer = 0 To PCD_NOTPROG
-                            msIndex = j + (i * PCD_LAST_COM)
+                        For j As Integer = 0 To 31
+                            msIndex = j + (i * 32)
 
                             If msIndex < sendRequest.MediaRange Then
                                 If sendRequest.EditValues(msIndex) > 0 Then
@@ -1559,7 +1546,7 @@ Public Class SAIA_PG5
                     nextInt = sendRequest.EditValues(0)
                     ' The 16-bit value goes in the upper half of the register, for example 0x1234
                     ' becomes 0x12340000, matching byteSize 2.
-                    nextInt = nextInt << PCD_DIFF
+                    nextInt = nextInt << 16
                     PCDRegister(1) = nextInt
 
                 Case ModbusFunctions.WrMultiHR, ModbusFunctions.RdWrMultiHR
@@ -1583,13 +1570,13 @@ Public Class SAIA_PG5
 
                             If counter = sendRequest.MediaRange - 1 Then
                                 If sendRequest.EditValues.ContainsKey(counter) Then
-                                    PCDRegister((counter \ 2) + 1) = nextInt << PCD_DIFF
+                                    PCDRegister((counter \ 2) + 1) = nextInt << 16
                                 Else
                                     allValuesDefined = False
                                 End If
                             End If
                         Else
-                            nextInt = nextInt << PCD_DIFF
+                            nextInt = nextInt << 16
                             nextInt = nextInt Or (sendRequest.EditValues(counter) And 65535)
 
                             If sendRequest.EditValues.ContainsKey(counter) Then
@@ -1616,7 +1603,7 @@ Public Class SAIA_PG5
             ' Word 31 holds the byte count and the data words follow from offset 32. dataSize+1
             ' items are written, which is exactly the element count of PCDRegister.
             PCDRegister(0) = byteSize
-            Ret_Long = PcdWrDBItem(NewConnection, Gateway.Connector.DBAddress, PCD_NOTPROG, dataSize + 1, PCDRegister(0))
+            Ret_Long = PcdWrDBItem(NewConnection, Gateway.Connector.DBAddress, 31, dataSize + 1, PCDRegister(0))
 
             If Ret_Long = 0 Then
                 ReDim PCDRegister(8)
@@ -1642,15 +1629,15 @@ Public Class SAIA_PG5
                 ' The header covers offsets 17 to 25. Its first four words are written as zero and
                 ' share offsets 17 to 20 with the timeout, retries, baud and bit-settings words
                 ' used by ModLink_GetPortSettings and ModLink_SetTimeout.
-                Ret_Long = PcdWrDBItem(NewConnection, Gateway.Connector.DBAddress, PCD_CANTOPEN, 9, PCDRegister(0))
+                Ret_Long = PcdWrDBItem(NewConnection, Gateway.Connector.DBAddress, 17, 9, PCDRegister(0))
 
                 If Ret_Long = 0 Then
                     ReDim PCDRegister(0)
                     ' The handshake word is written last, after the data block and the header.
                     ' Keep this order so the word only changes once the whole request is in the
                     ' DB.
-                    PCDRegister(0) = PCD_BADFILE
-                    Ret_Long = PcdWrDBItem(NewConnection, Gateway.Connector.DBAddress, PCD_DIFF, 1, PCDRegister(0))
+                    PCDRegister(0) = PCD_HSClient.ModSndReq
+                    Ret_Long = PcdWrDBItem(NewConnection, Gateway.Connector.DBAddress, 16, 1, PCDRegister(0))
                     If Ret_Long <> 0 Then
                         Return False
                     End If
@@ -1675,7 +1662,7 @@ Public Class SAIA_PG5
         Try
             ReDim PCDRegister(4)
 
-            PCDRegister(0) = PCD_BADPARM
+            PCDRegister(0) = PCD_HSClient.ChangePortSettings
             PCDRegister(1) = modifSettings.TimeoutMS
             PCDRegister(2) = modifSettings.Retries
             PCDRegister(3) = modifSettings.Baud
@@ -1683,7 +1670,7 @@ Public Class SAIA_PG5
 
             ' One write of 5 words from offset 16 sets the handshake to 10 together with timeout,
             ' retries, baud and bit settings at offsets 17 to 20.
-            Ret_Long = PcdWrDBItem(NewConnection, Gateway.Connector.DBAddress, PCD_DIFF, 5, PCDRegister(0))
+            Ret_Long = PcdWrDBItem(NewConnection, Gateway.Connector.DBAddress, 16, 5, PCDRegister(0))
             If Ret_Long = 0 Then
                 Return True
             Else
@@ -1704,7 +1691,7 @@ Public Class SAIA_PG5
             iArgument = 0
             ReDim PCDRegister(1)
             ' Offset 32 is also the first data word of the block read by ModLink_GetData.
-            Ret_Long = PcdRdDBItem(NewConnection, Gateway.Connector.DBAddress, PCD_LAST_COM, 2, PCDRegister(0))
+            Ret_Long = PcdRdDBItem(NewConnection, Gateway.Connector.DBAddress, 32, 2, PCDRegister(0))
             If Ret_Long = 0 Then
                 iError = PCDRegister(0)
                 iArgument = PCDRegister(1)
@@ -1726,7 +1713,7 @@ Public Class SAIA_PG5
             ReDim PCDRegister(1)
             ' A failed read returns 0, never one of the handshake values tested in
             ' ModLink_SetReady, and leaves its error in Ret_Long.
-            Ret_Long = PcdRdDBItem(NewConnection, Gateway.Connector.DBAddress, PCD_DIFF, 1, PCDRegister(0))
+            Ret_Long = PcdRdDBItem(NewConnection, Gateway.Connector.DBAddress, 16, 1, PCDRegister(0))
             If Ret_Long = 0 Then
                 Return CLng(PCDRegister(0))
 
@@ -1749,7 +1736,7 @@ Public Class SAIA_PG5
     ''' </summary>
     Friend Function ModLink_SetHandshake(newValue As Integer) As Boolean
         Try
-            Ret_Long = PcdWrDBItem(NewConnection, Gateway.Connector.DBAddress, PCD_DIFF, 1, newValue)
+            Ret_Long = PcdWrDBItem(NewConnection, Gateway.Connector.DBAddress, 16, 1, newValue)
             If Ret_Long = 0 Then
                 Return True
 
@@ -1768,7 +1755,7 @@ Public Class SAIA_PG5
     Friend Function ModLink_SetTimeout(newValue As Integer) As Boolean
         Try
             ' Offset 17 is the timeout word, the same one ModLink_GetPortSettings reads first.
-            Ret_Long = PcdWrDBItem(NewConnection, Gateway.Connector.DBAddress, PCD_CANTOPEN, 1, newValue)
+            Ret_Long = PcdWrDBItem(NewConnection, Gateway.Connector.DBAddress, 17, 1, newValue)
             If Ret_Long = 0 Then
                 Return True
 
@@ -1789,9 +1776,9 @@ Public Class SAIA_PG5
         Dim k As Integer
         Dim m As Integer
         Try
-            ReDim PCDRegister(PCD_LAST_COM - 1)
+            ReDim PCDRegister(31)
 
-            Ret_Long = PcdRdDBItem(NewConnection, Gateway.Connector.DBAddress, PCD_NOTPROG, PCD_LAST_COM, PCDRegister(0))
+            Ret_Long = PcdRdDBItem(NewConnection, Gateway.Connector.DBAddress, 31, 32, PCDRegister(0))
             If Ret_Long = 0 Then
                 iLen = PCDRegister(0)
                 k = 0
@@ -1832,7 +1819,7 @@ Public Class SAIA_PG5
             ReDim PCDRegister(4)
 
             ' Reads offsets 17 to 21; the fifth word is not used.
-            Ret_Long = PcdRdDBItem(NewConnection, Gateway.Connector.DBAddress, PCD_CANTOPEN, 5, PCDRegister(0))
+            Ret_Long = PcdRdDBItem(NewConnection, Gateway.Connector.DBAddress, 17, 5, PCDRegister(0))
             If Ret_Long = 0 Then
                 settings.TimeoutMS = PCDRegister(0)
                 settings.Retries = PCDRegister(1)
