@@ -186,7 +186,7 @@ Public Class ModbusValue
                 If i.Length > 4 Then
                     i = i.Substring(i.Length - 4)
                 End If
-                Return i.ToString & "h"
+                Return i & "h"
             End If
         End Get
     End Property
@@ -238,7 +238,7 @@ Public Class ModbusValue
                 If i.Length > 4 Then
                     i = i.Substring(i.Length - 4)
                 End If
-                Return i.ToString
+                Return i
             End If
         End Get
     End Property
@@ -247,12 +247,12 @@ Public Class ModbusValue
             If IsBinary Then
                 Return ""
             Else
-                Dim ic1, ic2 As Integer
+                Dim iLowByte, iHighByte As Integer
                 Dim chrL, chrH As Char
-                ic1 = CInt(Value And 255)
-                ic2 = CInt(Value And 65280) >> 8
-                chrL = Chr(ic1)
-                chrH = Chr(ic2)
+                iLowByte = CInt(Value And 255)
+                iHighByte = CInt(Value And 65280) >> 8
+                chrL = Chr(iLowByte)
+                chrH = Chr(iHighByte)
                 ' The high byte comes first. Example: 4142h gives 'AB'. Chr maps codes above 127
                 ' through the current code page.
                 Return "'" & chrH & chrL & "'"
@@ -261,14 +261,14 @@ Public Class ModbusValue
     End Property
     Public ReadOnly Property Val_2Byte As String
         Get
-            Dim ic1, ic2 As Integer
+            Dim iLowByte, iHighByte As Integer
             If IsBinary Then
                 Return ""
             Else
-                ic1 = CInt(Value And 255)
-                ic2 = CInt(Value And 65280) >> 8
+                iLowByte = CInt(Value And 255)
+                iHighByte = CInt(Value And 65280) >> 8
                 ' The high byte comes first, in decimal. Example: 4142h gives "65-66".
-                Return ic2 & "-" & ic1
+                Return iHighByte & "-" & iLowByte
             End If
         End Get
     End Property
@@ -539,8 +539,8 @@ Public Class ModbusValue
     End Property
     Public ReadOnly Property Val_Bin As String
         Get
-            Dim icBiteL, icBiteH As String
-            Dim ic1, ic2 As Integer
+            Dim sLowBits, sHighBits As String
+            Dim iLowByte, iHighByte As Integer
             If IsBinary Then
                 ' Unlike Val_Raw and Val_Hex, any non-zero coil value shows "1" here.
                 If Value = 0 Then
@@ -549,12 +549,12 @@ Public Class ModbusValue
                     Return "1"
                 End If
             Else
-                ic1 = CInt(Value And 255)
-                ic2 = CInt(Value And 65280) >> 8
-                icBiteL = Convert.ToString(ic1, 2).PadLeft(8, "0"c)
-                icBiteH = Convert.ToString(ic2, 2).PadLeft(8, "0"c)
+                iLowByte = CInt(Value And 255)
+                iHighByte = CInt(Value And 65280) >> 8
+                sLowBits = Convert.ToString(iLowByte, 2).PadLeft(8, "0"c)
+                sHighBits = Convert.ToString(iHighByte, 2).PadLeft(8, "0"c)
                 ' The high byte comes first. Example: 0102h gives "00000001-00000010".
-                Return icBiteH & "-" & icBiteL
+                Return sHighBits & "-" & sLowBits
             End If
         End Get
     End Property

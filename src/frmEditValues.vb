@@ -129,13 +129,11 @@ Public Class frmEditValues
     ''' above 127 through the current code page.
     ''' </summary>
     Private Function getASCII(ByVal iValue As Integer) As String
-        Dim iHighWord, iLowWord As Integer
-        Dim c1 As Char
+        Dim iHighByte, iLowByte As Integer
         Try
-            iLowWord = iValue And 255
-            iHighWord = (iValue And 65280) >> 8
-            c1 = Chr(iLowWord)
-            getASCII = Chr(iHighWord) & c1
+            iLowByte = iValue And 255
+            iHighByte = (iValue And 65280) >> 8
+            getASCII = Chr(iHighByte) & Chr(iLowByte)
         Catch ex As Exception
             newLogEvent(LogTypes.EROR, "EditValues.getASCII error: " & ex.Message, "")
             getASCII = "??"

@@ -435,23 +435,22 @@ Partial Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Builds one station per grid row, inactive and repeated devices included. The IPAddress cell
-    ''' text is passed as the station's text argument. An exception on any row returns an empty list
-    ''' instead of a partial one.
+    ''' Builds one station per grid row, inactive and repeated devices included, with the row's
+    ''' IPAddress cell text. An exception on any row returns an empty list instead of a partial one.
     ''' </summary>
     Private Function getRequestStations() As List(Of ClassModbusStation)
         Try
             Dim ret As New List(Of ClassModbusStation)
-            Dim req As ClassModbusStation
+            Dim station As ClassModbusStation
             Dim RowDevID As Integer
-            Dim RowComment As String
+            Dim RowIPAddress As String
             Dim RowActive As Boolean
             For Each myRow As DataGridViewRow In dgvRequests.Rows
                 RowActive = CBool(CType(myRow.Cells("Active"), DataGridViewCheckBoxCell).Value)
                 RowDevID = Val(myRow.Cells("DeviceID").Value.ToString)
-                RowComment = myRow.Cells("IPAddress").Value.ToString
-                req = New ClassModbusStation(RowActive, RowComment, Settings.Connection.Protocol, RowDevID)
-                ret.Add(req)
+                RowIPAddress = myRow.Cells("IPAddress").Value.ToString
+                station = New ClassModbusStation(RowActive, RowIPAddress, Settings.Connection.Protocol, RowDevID)
+                ret.Add(station)
             Next
             Return ret
         Catch ex As Exception
@@ -518,7 +517,7 @@ Partial Public Class frmMain
                                 Case PCD_HSDriver.EndWithError, PCD_HSDriver.FatalError
                                     Dim errCode As Integer = -1
                                     Dim errDetail As Integer = -1
-                                    If (pg5Gate.GetModbusError(errCode, errDetail) And _waitForPCD AndAlso _waitForPCD) Then
+                                    If (pg5Gate.GetModbusError(errCode, errDetail) And _waitForPCD) Then
                                         _currentRequest.SetError(errCode, errDetail)
                                         setRequestError(_currentRequest)
                                     End If

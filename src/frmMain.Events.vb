@@ -67,10 +67,10 @@ Partial Public Class frmMain
 
             Else
                 ' Error occured
-                If req.ErrorCode = 23 Then
+                If req.ErrorCode = Driver_ErrorCodes.Timeout Then
                     ' On error:
                     updateRequestStatus(req, "Timeout")
-                ElseIf req.ErrorCode = 31 Then
+                ElseIf req.ErrorCode = Driver_ErrorCodes.Message_Slave Then
                     updateRequestStatus(req, "Exception Response")
                 Else
                     updateRequestStatus(req, "Error: " & req.ErrorCode)
@@ -193,7 +193,7 @@ Partial Public Class frmMain
                 End If
             Else
                 ' Error occured
-                If req.ErrorCode = 31 Then
+                If req.ErrorCode = Driver_ErrorCodes.Message_Slave Then
                     updateRequestStatus(req, "Exception Response")
                 Else
                     updateRequestStatus(req, "Error: " & req.ErrorCode)

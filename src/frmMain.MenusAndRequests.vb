@@ -16,7 +16,7 @@ Partial Public Class frmMain
             If File.Exists(SettingsFile) Then
                 'write header
                 WriteIniFile(SettingsFile, "NG-ModLink", "AppVersion", DisplayVersion)
-                WriteIniFile(SettingsFile, "NG-ModLink", "FileVersion", "1") 'version of settings file
+                WriteIniFile(SettingsFile, "NG-ModLink", "FileVersion", SettingsFileVersion)
 
                 Dim iReqCount As Integer = Requests.Count
                 WriteIniFile(SettingsFile, "Requests", "RequestCount", iReqCount)
@@ -271,9 +271,9 @@ Partial Public Class frmMain
             ' end strictly inside the primary screen's working area. With a working-area right
             ' edge of 1920, X = 1000 and width 1000 give 2000, so the form is centered. A position
             ' on another monitor fails either test and is centered too.
-            Dim _XSaved As Boolean = Settings.MainWin.LocationX > 0 And Settings.MainWin.LocationY > 0
-            Dim _XOK As Boolean = (Settings.MainWin.LocationX + Settings.MainWin.SizeX) < Screen.PrimaryScreen.WorkingArea.Right And (Settings.MainWin.LocationY + Settings.MainWin.SizeY) < Screen.PrimaryScreen.WorkingArea.Bottom
-            If _XSaved And _XOK Then
+            Dim bPositionSaved As Boolean = Settings.MainWin.LocationX > 0 And Settings.MainWin.LocationY > 0
+            Dim bPositionFits As Boolean = (Settings.MainWin.LocationX + Settings.MainWin.SizeX) < Screen.PrimaryScreen.WorkingArea.Right And (Settings.MainWin.LocationY + Settings.MainWin.SizeY) < Screen.PrimaryScreen.WorkingArea.Bottom
+            If bPositionSaved And bPositionFits Then
                 Me.Location = New System.Drawing.Point(Settings.MainWin.LocationX, Settings.MainWin.LocationY)
                 Me.Size = New System.Drawing.Size(Settings.MainWin.SizeX, Settings.MainWin.SizeY)
             Else

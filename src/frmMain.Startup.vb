@@ -312,7 +312,7 @@ Partial Public Class frmMain
             Next
 
             If SettingsFile.Length = 0 Then
-                SettingsFile = System.IO.Path.Combine(DataDir, "NG-Modlink_DefaultFile.ngls")
+                SettingsFile = System.IO.Path.Combine(DataDir, sDefaultFileName & ".ngls")
                 newLogEvent(LogTypes.INFO, "No settings file was passed, using default file '" & SettingsFile & "'", "")
                 If Not File.Exists(SettingsFile) Then
                     newLogEvent(LogTypes.INFO, "Default settings file does not exist, creating it...", "")

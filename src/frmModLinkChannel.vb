@@ -9,7 +9,7 @@ Public Class frmModLinkChannel
 
         Me.cmbChannel.Items.Clear()
 
-        Me.cmbChannel.DataSource = [modCommon].Gateway.connectors
+        Me.cmbChannel.DataSource = Gateway.connectors
         Me.cmbChannel.ValueMember = "Number"
         Me.cmbChannel.DisplayMember = "Name"
 
@@ -25,11 +25,11 @@ Public Class frmModLinkChannel
             Me.DialogResult = System.Windows.Forms.DialogResult.OK
 
             Dim sName As String = Me.cmbChannel.SelectedItem.Name
-            [modCommon].Gateway.Connector = CType(Me.cmbChannel.SelectedItem, ModLink_Connector)
+            Gateway.Connector = CType(Me.cmbChannel.SelectedItem, ModLink_Connector)
 
             ' A negative Number counts as an aborted choice, but the connector stays assigned.
-            If [modCommon].Gateway.Connector.Number < 0 Then
-                System.Windows.Forms.MessageBox.Show("Channel selection aborted !", [modCommon].DisplayName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            If Gateway.Connector.Number < 0 Then
+                System.Windows.Forms.MessageBox.Show("Channel selection aborted !", DisplayName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
 
         Catch ex As Exception
@@ -42,14 +42,14 @@ Public Class frmModLinkChannel
 
     End Sub
 
-    Private Sub MBusChannel_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
+    Private Sub frmModLinkChannel_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
 
         If (e.KeyCode = Keys.Escape) Then
 
             ' KeyPreview lets Escape reach the form first. Escape still keeps the current
             ' selection, and with none it leaves Gateway.Connector as it was.
             If Me.cmbChannel.SelectedIndex >= 0 Then
-                [modCommon].Gateway.Connector = CType(Me.cmbChannel.SelectedItem, ModLink_Connector)
+                Gateway.Connector = CType(Me.cmbChannel.SelectedItem, ModLink_Connector)
             End If
 
             Me.Close()

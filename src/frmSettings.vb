@@ -162,7 +162,7 @@ Public Class frmSettings
 
             Return True
         Catch exc As Exception
-            NewLogEvent(LogTypes.EROR, "checkValues error: " & exc.Message, "")
+            newLogEvent(LogTypes.EROR, "checkValues error: " & exc.Message, "")
             Return False
         End Try
     End Function
@@ -276,7 +276,7 @@ Public Class frmSettings
 
             Return True
         Catch exc As Exception
-            NewLogEvent(LogTypes.EROR, "applyValues error: " & exc.Message, "")
+            newLogEvent(LogTypes.EROR, "applyValues error: " & exc.Message, "")
             Return False
         End Try
     End Function
@@ -312,7 +312,7 @@ Public Class frmSettings
     End Sub
 
 
-    Private Sub cmbConnType_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbConnProtocol.SelectedIndexChanged
+    Private Sub cmbConnProtocol_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbConnProtocol.SelectedIndexChanged
         Try
             showConnectionSettings()
         Catch exc As Exception
