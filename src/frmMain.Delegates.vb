@@ -1,5 +1,4 @@
 Imports System.IO
-Imports FieldTalk.Modbus.Master
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 

@@ -1,4 +1,3 @@
-Imports FieldTalk.Modbus
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 

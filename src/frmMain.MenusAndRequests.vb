@@ -3,8 +3,6 @@ Option Explicit On
 Imports System.IO
 Imports System.Text
 Imports System.Net.Sockets
-Imports FieldTalk.Modbus
-Imports FieldTalk.Modbus.Master
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 

@@ -1,6 +1,5 @@
 Imports System.ComponentModel
 Imports System.IO
-Imports FieldTalk.Modbus.Master
 Imports System.Threading
 
 Partial Public Class frmMain

@@ -1,5 +1,4 @@
 Imports System.Runtime.InteropServices
-Imports FieldTalk.Modbus
 Imports System.ComponentModel
 
 Partial Public Class frmMain
