@@ -1155,14 +1155,11 @@ Public Class SAIA_PG5
 
             ' Exact string comparison, so a difference only in case or a trailing backslash still
             ' repeats the change.
-            If CurDir() <> (PG5AppsDir) Then
-                Dim sPg5AppsDir As String
-
-                sPg5AppsDir = PG5AppsDir
+            If CurDir() <> PG5AppsDir Then
                 ' The length check makes sure Left returns a drive letter and skips an empty path.
-                If Len(sPg5AppsDir) > 1 Then
-                    ChDrive(Left(sPg5AppsDir, 1))
-                    ChDir(sPg5AppsDir)
+                If Len(PG5AppsDir) > 1 Then
+                    ChDrive(Left(PG5AppsDir, 1))
+                    ChDir(PG5AppsDir)
                 End If
             End If
 
